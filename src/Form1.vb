@@ -12,6 +12,7 @@ Public Class Form1
     Dim panjangbaru As Integer
     Dim tinggibaru As Integer
     Dim namafile As String
+    Dim titikawal As Point
 
     Public Sub New()
         InitializeComponent()
@@ -99,6 +100,35 @@ Public Class Form1
 
         Me.Width = imageBitmap.Width + 20
         Me.Height = imageBitmap.Height + 45
+    End Sub
+
+    Private Sub Form1_Load(sender As Object, e As EventArgs)
+        If filedialog.ShowDialog() = DialogResult.OK Then
+            namafile = filedialog.FileName
+        Else
+            Me.Close()
+        End If
+    End Sub
+
+    Private Sub Form1_MouseDown(sender As Object, e As MouseEventArgs)
+        down = True
+        titikawal = e.Location
+        selection = New Rectangle(titikawal, Size.Empty)
+        sudahpernahdrag = False
+    End Sub
+
+    Private Sub Form1_MouseMove(sender As Object, e As MouseEventArgs)
+        If down Then
+            selection = Rectangle.Intersect(New Rectangle(Math.Min(titikawal.X, e.X), Math.Min(titikawal.Y, e.Y), Math.Abs(e.X - titikawal.X), Math.Abs(e.Y - titikawal.Y)), New Rectangle(Point.Empty, imageBitmap.Size))
+            sudahpernahdrag = selection.Width > 0 AndAlso selection.Height > 0
+            Invalidate()
+        End If
+    End Sub
+
+    Private Sub Form1_KeyDown(sender As Object, e As KeyEventArgs)
+        If e.KeyCode = Keys.Escape Then
+            Me.Close()
+        End If
     End Sub
 
     Private Sub Form1_MouseUp(sender As Object, e As MouseEventArgs) Handles Me.MouseUp
