@@ -85,10 +85,12 @@ Public Class Form1
         End If
 
         resizedImage = ResizeImage(img, New Size(panjangbaru, tinggibaru))
+        img.Dispose()
 
         Dim fs As System.IO.MemoryStream = New System.IO.MemoryStream
         resizedImage.Save(fs, System.Drawing.Imaging.ImageFormat.Png)
 
+        If imageBitmap IsNot Nothing Then imageBitmap.Dispose()
         ' This cast holds because ResizeImage always builds a Bitmap.
         imageBitmap = CType(resizedImage, Bitmap)
 
@@ -158,8 +160,10 @@ Public Class Form1
 
     Private Sub Form1_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
         ' Alpha 100 of 255 keeps the fill see-through.
-        e.Graphics.FillRectangle(New SolidBrush(Me.ChangeAlfa(selectionColour, 100)), selection)
-        e.Graphics.DrawRectangle(New Pen(New SolidBrush(selectionColour), bordersize), selection)
-        e.Graphics.DrawString(selection.Width & "x" & selection.Height, New Font("Arial", 10, FontStyle.Regular), Brushes.White, selection.X, selection.Y)
+        Using fill As New SolidBrush(Me.ChangeAlfa(selectionColour, 100)), border As New Pen(selectionColour, bordersize), label As New Font("Arial", 10, FontStyle.Regular)
+            e.Graphics.FillRectangle(fill, selection)
+            e.Graphics.DrawRectangle(border, selection)
+            e.Graphics.DrawString(selection.Width & "x" & selection.Height, label, Brushes.White, selection.X, selection.Y)
+        End Using
     End Sub
 End Class
