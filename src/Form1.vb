@@ -87,9 +87,6 @@ Public Class Form1
         resizedImage = ResizeImage(img, New Size(panjangbaru, tinggibaru))
         img.Dispose()
 
-        Dim fs As System.IO.MemoryStream = New System.IO.MemoryStream
-        resizedImage.Save(fs, System.Drawing.Imaging.ImageFormat.Png)
-
         If imageBitmap IsNot Nothing Then imageBitmap.Dispose()
         ' This cast holds because ResizeImage always builds a Bitmap.
         imageBitmap = CType(resizedImage, Bitmap)
