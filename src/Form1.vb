@@ -48,16 +48,12 @@ Public Class Form1
     End Function
 
     Public Function ChangeAlfa(ByVal Colour As Color, ByVal value As Integer) As Color
-        Dim c As Color
-        c = System.Drawing.Color.FromArgb(value, Colour)
-        Return c
+        Return System.Drawing.Color.FromArgb(value, Colour)
     End Function
 
     Public Function CropImage(ByVal image As Bitmap) As Bitmap
-        Dim cropped As Bitmap
         ' The selection must have positive size and lie inside the bitmap, or Clone throws.
-        cropped = image.Clone(selection, image.PixelFormat)
-        Return cropped
+        Return image.Clone(selection, image.PixelFormat)
 
     End Function
 
